@@ -651,7 +651,7 @@ Module ArgumentsAndSettings
                 End If
             End If
             '
-            For ic As Integer = 0 To 5
+            For ic As Integer = 0 To 8
                 If configSets.PNSearchMethod(ic) <> "" Then
                     rmatch = Regex.Match(configSets.PNSearchMethod(ic), "^(single|largest)$", RegexOptions.IgnoreCase)
                     If rmatch.Success = False Then
