@@ -1,16 +1,8 @@
 Public Class ArgumentsAndSettingsTests
-    Implements IDisposable
-
-    Private ReadOnly Folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "AutoEncodingSettings_" & Guid.NewGuid().ToString("N"))).FullName
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(Folder, True)
-    End Sub
+    Inherits TempFolderTest
 
     Private Function SettingsFile(ParamArray lines() As String) As String
-        Dim file As String = Path.Combine(Folder, "test.cfg")
-        IO.File.WriteAllLines(file, lines)
-        Return file
+        Return MakeFile("test.cfg", lines)
     End Function
 
     <Fact>

@@ -1,17 +1,5 @@
 Public Class FileOperationTests
-    Implements IDisposable
-
-    Private ReadOnly Folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "AutoEncodingFiles_" & Guid.NewGuid().ToString("N"))).FullName
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(Folder, True)
-    End Sub
-
-    Private Function MakeFile(name As String, Optional contents As String = "") As String
-        Dim file As String = Path.Combine(Folder, name)
-        IO.File.WriteAllText(file, contents)
-        Return file
-    End Function
+    Inherits TempFolderTest
 
     <Fact>
     Public Sub UniqueNameCountsUpPastTakenNames()
@@ -49,7 +37,7 @@ Public Class FileOperationTests
 
     <Fact>
     Public Sub OneLineIsDeletedByItsNumber()
-        Dim file As String = MakeFile("queue.txt", "one" & vbLf & "two" & vbLf & "three" & vbLf)
+        Dim file As String = MakeFile("queue.txt", "one", "two", "three")
 
         Assert.True(FileOperation.DeleteOneLineInTextFileSeveralTimes(file, 2, 3, 10))
         Assert.Equal({"one", "three"}, IO.File.ReadAllLines(file))
@@ -60,7 +48,7 @@ Public Class FileOperationTests
 
     <Fact>
     Public Sub MarkIsInsertedIntoOneRowAndOtherRowsKeepTheirQuotes()
-        Dim file As String = MakeFile("queue.txt", "-input,""/v/a,b.mp4""" & vbLf & "-input,c.mp4" & vbLf)
+        Dim file As String = MakeFile("queue.txt", "-input,""/v/a,b.mp4""", "-input,c.mp4")
 
         Assert.True(FileOperation.InsertLettersInDelimitedTextFileSeveralTimes(file, ",", 2, 0, "ErrorOccurred", 3, 10))
         Assert.Equal({"-input,""/v/a,b.mp4""", "ErrorOccurred,-input,c.mp4"}, IO.File.ReadAllLines(file))

@@ -3,42 +3,23 @@
 ''' does, in its own copy of the output folder, on files it makes, and reads what the run leaves.
 ''' </summary>
 Public Class JobTests
-    Implements IDisposable
+    Inherits TempFolderTest
 
     Private Shared ReadOnly ShiftJis As Encoding = Encoding.GetEncoding("shift_jis")
-    Private ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "AutoEncodingJob_" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly AppDir As String = Path.Combine(Root, "app")
-    Private ReadOnly WorkDir As String = Path.Combine(Root, "work")
+    Private ReadOnly AppDir As String = Path.Combine(Folder, "app")
     Private ReadOnly LogPath As String = Path.Combine(AppDir, "AutoEncoding_Log.txt")
 
     Public Sub New()
         Dim built As String = AppDomain.CurrentDomain.BaseDirectory.Replace("tests" & Path.DirectorySeparatorChar & "bin", "src" & Path.DirectorySeparatorChar & "bin")
         Directory.CreateDirectory(AppDir)
-        Directory.CreateDirectory(WorkDir)
         For Each name As String In {"AutoEncoding", "AutoEncoding.exe", "AutoEncoding.exe.config", "AutoEncoding.cfg"}
             File.Copy(Path.Combine(built, name), Path.Combine(AppDir, name))
         Next
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(Root, True)
-    End Sub
-
-    Private Function MakeFile(name As String, Optional contents As String = "data") As String
-        Dim file As String = Path.Combine(WorkDir, name)
-        IO.File.WriteAllText(file, contents)
-        Return file
-    End Function
-
-    Private Function Settings(name As String, ParamArray lines() As String) As String
-        Dim file As String = Path.Combine(WorkDir, name)
-        IO.File.WriteAllLines(file, lines, ShiftJis)
-        Return file
-    End Function
-
     ''' <summary>Settings whose one phase copies the input into the folder copyTo and finds the copy.</summary>
     Private Function CopySettings(name As String, copyTo As String, ParamArray more() As String) As String
-        Return Settings(name, {"[P1Application]", "/bin/cp", "[P1Dir]", copyTo, "[P1Arguments]", """%Input%"" ""%P1Dir%""", "[P1SearchPattern]", "%InputName%%InputExt%"}.Concat(more).ToArray())
+        Return MakeFile(name, {"[P1Application]", "/bin/cp", "[P1Dir]", copyTo, "[P1Arguments]", """%Input%"" ""%P1Dir%""", "[P1SearchPattern]", "%InputName%%InputExt%"}.Concat(more).ToArray())
     End Function
 
     Private Function Start(ParamArray args() As String) As Process
@@ -60,31 +41,31 @@ Public Class JobTests
         Return ShiftJis.GetString(bytes, logged, bytes.Length - logged)
     End Function
 
-    Private Function FilesIn(folder As String) As String()
-        Return Directory.GetFiles(folder).Select(Function(file) Path.GetFileName(file)).OrderBy(Function(name) name, StringComparer.Ordinal).ToArray()
+    Private Function FilesIn(dir As String) As String()
+        Return Directory.GetFiles(dir).Select(Function(file) Path.GetFileName(file)).OrderBy(Function(name) name, StringComparer.Ordinal).ToArray()
     End Function
 
     <Fact>
     Public Sub SingleRunHandsFirstOutputAndParamToSecondPhase()
         Dim input As String = MakeFile("movie.txt", "frames")
-        Dim final As String = Path.Combine(WorkDir, "p2")
+        Dim final As String = Path.Combine(Folder, "p2")
         Dim log As String = Run("-input", input, "-param1", "hq", "-settings", CopySettings("two.cfg", "p1",
             "[P2Application]", "/bin/cp", "[P2Dir]", final, "[P2Arguments]", """%P1Output%"" ""%P2Dir%/%P1OutputName%_%Param1%.out""", "[P2SearchPattern]", "*.out"))
 
         Assert.True(File.Exists(Path.Combine(AppDir, "p1", "movie.txt")))
-        Assert.Equal("frames", File.ReadAllText(Path.Combine(final, "movie_hq.out")))
+        Assert.Equal({"frames"}, File.ReadAllLines(Path.Combine(final, "movie_hq.out")))
         Assert.DoesNotContain("Error", log)
     End Sub
 
     <Fact>
     Public Sub SearchMethodLargestPicksLargestAndSingleWantsExactlyOneMatch()
         Dim input As String = MakeFile("clip.txt")
-        Dim found As String = Directory.CreateDirectory(Path.Combine(WorkDir, "found")).FullName
-        Dim picked As String = Path.Combine(WorkDir, "picked")
+        Dim found As String = Directory.CreateDirectory(Path.Combine(Folder, "found")).FullName
+        Dim picked As String = Path.Combine(Folder, "picked")
         File.WriteAllText(Path.Combine(found, "clip_a.bin"), "1")
         File.WriteAllText(Path.Combine(found, "clip_b.bin"), "12345")
         File.WriteAllText(Path.Combine(found, "clip_c.bin"), "12")
-        Dim search = Function(pattern As String, method As String) Settings(method & ".cfg", "[P1Dir]", found, "[P1SearchPattern]", pattern, "[P1SearchMethod]", method,
+        Dim search = Function(pattern As String, method As String) MakeFile(method & ".cfg", "[P1Dir]", found, "[P1SearchPattern]", pattern, "[P1SearchMethod]", method,
             "[P2Application]", "/bin/cp", "[P2Arguments]", """%P1Output%"" """ & picked & """")
 
         Run("-input", input, "-settings", search("%InputName%_*", "largest"))
@@ -103,19 +84,19 @@ Public Class JobTests
     <Fact>
     Public Sub RenameInputFileHidesTheNameDuringPhasesAndRestoresIt()
         Dim input As String = MakeFile("show.txt")
-        Run("-input", input, "-settings", Settings("rename.cfg", "[RenameInputFile]", "yes", "[P1Application]", "/bin/sh", "[P1Dir]", "p1",
+        Run("-input", input, "-settings", MakeFile("rename.cfg", "[RenameInputFile]", "yes", "[P1Application]", "/bin/sh", "[P1Dir]", "p1",
             "[P1Arguments]", "-c ""ls '%InputDir%' > '%P1Dir%/%InputName%.lst'""", "[P1SearchPattern]", "%InputName%.lst"))
 
         Dim seen() As String = File.ReadAllLines(Path.Combine(AppDir, "p1", "show.lst"))
         Assert.DoesNotContain("show.txt", seen)
         Assert.Contains(seen, Function(name) name.EndsWith(" from [show.txt].dummy"))
-        Assert.Equal({"rename.cfg", "show.txt"}, FilesIn(WorkDir))
+        Assert.Equal({"rename.cfg", "show.txt"}, FilesIn(Folder))
     End Sub
 
     <Fact>
     Public Sub DeleteTemporalFilesRemovesFilesNamedAfterTheInputButKeepsTheOutput()
         Dim input As String = MakeFile("ep.txt")
-        Dim phaseDir As String = Directory.CreateDirectory(Path.Combine(WorkDir, "p1")).FullName
+        Dim phaseDir As String = Directory.CreateDirectory(Path.Combine(Folder, "p1")).FullName
         File.WriteAllText(Path.Combine(phaseDir, "ep_part.tmp"), "")
         File.WriteAllText(Path.Combine(phaseDir, "other.txt"), "")
         Run("-input", input, "-settings", CopySettings("clean.cfg", phaseDir, "[P1DeleteTemporalFiles]", "yes"))
@@ -127,14 +108,14 @@ Public Class JobTests
     Public Sub WithoutSettingsTheShippedSettingsFileIsUsed()
         Run("-input", MakeFile("plain.txt", "shipped"))
 
-        Assert.Equal("shipped", File.ReadAllText(Path.Combine(AppDir, "Output", "plain.txt")))
+        Assert.Equal({"shipped"}, File.ReadAllLines(Path.Combine(AppDir, "Output", "plain.txt")))
     End Sub
 
     <Fact>
     Public Sub QueueRecordsJobsThenRunsThemAndMarksFailures()
         Dim good As String = MakeFile("good.txt")
         Dim bad As String = MakeFile("bad.txt")
-        Dim copied As String = Path.Combine(WorkDir, "out")
+        Dim copied As String = Path.Combine(Folder, "out")
         Dim okSettings As String = CopySettings("ok.cfg", copied)
         Dim failSettings As String = CopySettings("fail.cfg", copied, "[P2Dir]", copied, "[P2SearchPattern]", "nothing")
         Dim queue As String = Path.Combine(AppDir, "AutoEncoding_Queue.txt")
@@ -158,7 +139,7 @@ Public Class JobTests
     Public Sub SecondQueueLaunchRecordsItsJobForTheRunningOne()
         Dim first As String = MakeFile("first.txt")
         Dim second As String = MakeFile("second.txt")
-        Dim copied As String = Path.Combine(WorkDir, "out")
+        Dim copied As String = Path.Combine(Folder, "out")
         Dim slow As String = CopySettings("slow.cfg", copied, "[P2Application]", "/bin/sleep", "[P2Arguments]", "3")
 
         Using running As Process = Start("-queue", "-input", first, "-settings", slow)
@@ -206,7 +187,7 @@ Public Class JobTests
         Dim mistakes As New Dictionary(Of String(), String) From {
             {{"-input", input, "-colour", "red"}, "解釈できないコマンド ""-colour"""},
             {{"-settings", input, "-input"}, "コマンドに続く引数が指定されていません。 -input"},
-            {{"-input", input, "-settings", Path.Combine(WorkDir, "missing.cfg")}, "設定ファイルが見つかりませんでした。"},
+            {{"-input", input, "-settings", Path.Combine(Folder, "missing.cfg")}, "設定ファイルが見つかりませんでした。"},
             {{"-input", input, "-settings", CopySettings("section.cfg", "p1", "' comment", "[P1Colour]", "red")}, "設定ファイルの10行目で解釈ができないコマンドが見つかりました。""[P1Colour]"""},
             {{"-input", input, "-settings", CopySettings("variable.cfg", "p1 %Bogus%")}, "設定ファイルの4行目で解釈ができないコマンドが見つかりました。""%Bogus%"""},
             {{"-input", input, "-settings", CopySettings("rename.cfg", "p1", "[RenameInputFile]", "maybe")}, "[RenameInputFile]の値が異常です。""maybe"""}}
