@@ -195,8 +195,9 @@ Module FileEncodingMain
         ''一時ディレクトリのクリア
         ReDim strArrTemp(2)
         ' These paths are excluded from deletion: the working input, the original input path
-        ' (empty when no rename was done) and the final output.
-        strArrTemp(0) = CFG.Input
+        ' (empty when no rename was done) and the final output. The listed files are full paths,
+        ' so a relative -input is made full to match.
+        strArrTemp(0) = System.IO.Path.GetFullPath(CFG.Input)
         strArrTemp(1) = InputPath_AsSource
         strArrTemp(2) = stImmediateProgress.LatestOutput
 

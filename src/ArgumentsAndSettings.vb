@@ -31,7 +31,7 @@ Module ArgumentsAndSettings
         ' ----- コマンドラインからの引数を設定する -----------
         '
         ic = 0
-        Do
+        Do While ic < ArgumentsArray.Count
             currentArgument = ArgumentsArray(ic)
             Select Case LCase(currentArgument)
                 Case LCase("-input")
@@ -208,7 +208,7 @@ Module ArgumentsAndSettings
             End Select
             '
             ic += 1
-        Loop While ic < ArgumentsArray.Count
+        Loop
         '
         ReadArgumentsFromCommandLine = result
 
@@ -276,7 +276,7 @@ Module ArgumentsAndSettings
         ' ----- 引数の配列から -input -settings -param1～5を取り出す
         '
         ic = 0
-        Do
+        Do While ic < argArray.Count
             AlA = argArray(ic)
             ' Options not listed here are skipped one token at a time, so the value of a skipped
             ' option such as -logvolume is looked at as if it were an option.
@@ -284,37 +284,37 @@ Module ArgumentsAndSettings
                 Case LCase("-input")
                     argList.Add(AlA)
                     ic += 1
-                    argList.Add(argArray(ic))
+                    If ic < argArray.Count Then argList.Add(argArray(ic))
                 Case LCase("-settings")
                     argList.Add(AlA)
                     ic += 1
-                    argList.Add(argArray(ic))
+                    If ic < argArray.Count Then argList.Add(argArray(ic))
                 Case LCase("-param1")
                     argList.Add(AlA)
                     ic += 1
-                    argList.Add(argArray(ic))
+                    If ic < argArray.Count Then argList.Add(argArray(ic))
                 Case LCase("-param2")
                     argList.Add(AlA)
                     ic += 1
-                    argList.Add(argArray(ic))
+                    If ic < argArray.Count Then argList.Add(argArray(ic))
                 Case LCase("-param3")
                     argList.Add(AlA)
                     ic += 1
-                    argList.Add(argArray(ic))
+                    If ic < argArray.Count Then argList.Add(argArray(ic))
                 Case LCase("-param4")
                     argList.Add(AlA)
                     ic += 1
-                    argList.Add(argArray(ic))
+                    If ic < argArray.Count Then argList.Add(argArray(ic))
                 Case LCase("-param5")
                     argList.Add(AlA)
                     ic += 1
-                    argList.Add(argArray(ic))
+                    If ic < argArray.Count Then argList.Add(argArray(ic))
 
             End Select
             '
             ic += 1
 
-        Loop While ic < argArray.Count
+        Loop
         '
         If argList.Count = 0 Then
             Return Nothing

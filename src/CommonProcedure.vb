@@ -109,7 +109,7 @@ Module CommonProcedure
 
         ' A field is quoted only when it holds a quote or the delimiter, which ReadDelimitedText
         ' reverses.
-        If IsNothing(contents) Then Return ""
+        If IsNothing(contents) OrElse contents.Length = 0 Then Return ""
         For Index As Integer = 0 To UBound(contents)
             tmpContent = contents(Index)
             If InStr(tmpContent, """") <> 0 Or InStr(tmpContent, delimiter) <> 0 Then

@@ -434,8 +434,8 @@ Module FileOperation
 
     ''' <summary>
     ''' Each trimmed line is split and appended as a String() to textList. textList must already
-    ''' exist, and its existing entries are kept. A line that fails is logged and dropped, and the
-    ''' result stays True.
+    ''' exist, and its existing entries are kept. A line that fails is logged and the result is
+    ''' False, so that no caller rewrites the file without it.
     ''' </summary>
     Public Function ReadAllDelimitedTextsSeveralTimes(
         ByVal fileFullPath As String,
@@ -444,6 +444,8 @@ Module FileOperation
         ByVal timesOfLimit As Integer,
         ByVal millisecond As Long
         ) As Boolean
+
+        Dim wRet As Boolean = True
 
         For i As Integer = 1 To timesOfLimit
             Dim wline As String
@@ -463,6 +465,7 @@ Module FileOperation
                                 "[Exception:" & ex.Message & "]",
                                 llc.SMALL
                             )
+                            wRet = False
                         End Try
                     End While
                     Exit For
@@ -482,14 +485,14 @@ Module FileOperation
             End Try
         Next i
 
-        Return True
+        Return wRet
 
     End Function
 
     ''' <summary>
-    ''' removeAt is 1-based and must not exceed the line count. A value of 0 or less removes nothing
-    ''' and only rewrites the file. Lines are trimmed when read, so surrounding whitespace is lost
-    ''' in the rewrite.
+    ''' removeAt is 1-based; past the last line the file is left as it is and the result is False.
+    ''' A value of 0 or less removes nothing and only rewrites the file. Lines are trimmed when
+    ''' read, so surrounding whitespace is lost in the rewrite.
     ''' </summary>
     Public Function DeleteOneLineInTextFileSeveralTimes(
         ByVal fileFullPath As String,
@@ -540,6 +543,11 @@ Module FileOperation
         ' A line that failed to read would be missing from wlines, so the file is left as it is
         ' instead of being rewritten short.
         If False = wRet Then
+            Return False
+        End If
+
+        ' Checked before the writer opens, because opening truncates the file.
+        If wlines.Count < removeAt Then
             Return False
         End If
 

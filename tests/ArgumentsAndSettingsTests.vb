@@ -18,6 +18,7 @@ Public Class ArgumentsAndSettingsTests
         Assert.Equal({"", "b.mp4", "two"}, {args.Param1, args.Input, args.Param2})
         Assert.False(ArgumentsAndSettings.ReadArgumentsFromCommandLine({"-queue", "-param3"}, args))
         Assert.False(ArgumentsAndSettings.ReadArgumentsFromCommandLine(Nothing, args))
+        Assert.True(ArgumentsAndSettings.ReadArgumentsFromCommandLine({}, args))
     End Sub
 
     <Fact>
@@ -26,6 +27,8 @@ Public Class ArgumentsAndSettingsTests
                      ArgumentsAndSettings.GetCommandsFileEncodingRelatedOnly({"-queue", "-Input", "a.mp4", "-logvolume", "HUGE", "-param2", "x", "-timetowait", "3", "-settings", "s.cfg", "-quit"}))
         Assert.Null(ArgumentsAndSettings.GetCommandsFileEncodingRelatedOnly({"-queue", "-quit"}))
         Assert.Null(ArgumentsAndSettings.GetCommandsFileEncodingRelatedOnly(Nothing))
+        Assert.Null(ArgumentsAndSettings.GetCommandsFileEncodingRelatedOnly({}))
+        Assert.Equal({"-input", "a.mp4", "-param1"}, ArgumentsAndSettings.GetCommandsFileEncodingRelatedOnly({"-input", "a.mp4", "-param1"}))
     End Sub
 
     <Fact>

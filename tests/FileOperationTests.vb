@@ -52,6 +52,9 @@ Public Class FileOperationTests
 
         Assert.True(FileOperation.InsertLettersInDelimitedTextFileSeveralTimes(file, ",", 2, 0, "ErrorOccurred", 3, 10))
         Assert.Equal({"-input,""/v/a,b.mp4""", "ErrorOccurred,-input,c.mp4"}, IO.File.ReadAllLines(file))
+        ' Lines that cannot be read, here under a delimiter that cannot be matched, leave the file as it is.
+        Assert.False(FileOperation.InsertLettersInDelimitedTextFileSeveralTimes(file, "[", 1, 0, "x", 2, 10))
+        Assert.Equal({"-input,""/v/a,b.mp4""", "ErrorOccurred,-input,c.mp4"}, IO.File.ReadAllLines(file))
         Assert.False(FileOperation.InsertLettersInDelimitedTextFileSeveralTimes(Path.Combine(Folder, "missing.txt"), ",", 1, 0, "x", 2, 10))
     End Sub
 End Class

@@ -102,6 +102,11 @@ Public Class JobTests
         Run("-input", input, "-settings", CopySettings("clean.cfg", phaseDir, "[P1DeleteTemporalFiles]", "yes"))
 
         Assert.Equal({"ep.txt", "other.txt"}, FilesIn(phaseDir))
+
+        ' A relative -input is taken from the current folder and kept when a phase cleans that folder.
+        Run("-input", Path.Combine("..", "ep.txt"), "-settings", MakeFile("beside.cfg", "[P1Application]", "/bin/cp", "[P1Dir]", Folder,
+            "[P1Arguments]", """%Input%"" ""%P1Dir%/%InputName%_out.txt""", "[P1SearchPattern]", "%InputName%_out.txt", "[P1DeleteTemporalFiles]", "yes"))
+        Assert.True(File.Exists(input))
     End Sub
 
     <Fact>
@@ -133,6 +138,10 @@ Public Class JobTests
         Dim log As String = Run("-queue", "-logvolume", "HUGE")
         Assert.Contains("１番目の処理内容はエラーの発生が記録されている為、処理は行いません。", log)
         Assert.Equal({"good.txt"}, FilesIn(copied))
+
+        ' A phase that clears the queue by hand leaves it shorter than the running copy counted; the job added meanwhile stays.
+        Run("-queue", "-input", good, "-settings", MakeFile("edit.cfg", "[P1Application]", "/bin/sh", "[P1Arguments]", "-c ""sed -i 1,2d AutoEncoding_Queue.txt; echo -input,late >> AutoEncoding_Queue.txt"""))
+        Assert.Equal({"-input,late"}, File.ReadAllLines(queue))
     End Sub
 
     <Fact>
