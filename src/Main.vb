@@ -266,11 +266,11 @@ WaitForOneFile:
 
             WriteLog(StrConv(NowEnqueuedLine + 1, vbWide) & "番目の内容の処理を開始します。""" & LogFileNameTemp & """", llc.MIDDLE)
 
-            ' 1 means done, so the line is deleted. 2 means error, so the line is marked. 3 means
-            ' warning and falls through to the marking after the Select. Any other result leaves
-            ' the index unchanged, so the same line is read and run again on the next pass.
+            ' Done deletes the line. Fault marks it. Warning falls through to the marking after the
+            ' Select. Any other result leaves the index unchanged, so the same line is read and run
+            ' again on the next pass.
             Select Case FileEncodingMain.FileOperationMain(CommandArgsForOneFile)
-                Case 1
+                Case Definitions.StatusOfFileOperation.Done
                     OperationResult = FileOperation.DeleteOneLineInTextFileSeveralTimes(queueListFullPath, NowEnqueuedLine + 1, 3, 500)
                     If OperationResult = False Then
                         WriteLog("Warning:" & StrConv(NowEnqueuedLine + 1, vbWide) & "番目の内容を削除できませんでした。""" & LogFileNameTemp & """", llc.SMALL)
@@ -285,7 +285,7 @@ WaitForOneFile:
                         Continue Do
                     End If
 
-                Case 2      '----- error occurred.
+                Case Definitions.StatusOfFileOperation.Fault      '----- error occurred.
                     ' Inserting "ErrorOccurred" as field 0 makes later passes skip this line
                     ' instead of running it again.
                     OperationResult = FileOperation.InsertLettersInDelimitedTextFileSeveralTimes(queueListFullPath, ",", NowEnqueuedLine + 1, 0, "ErrorOccurred", 3, 500)
@@ -303,7 +303,7 @@ WaitForOneFile:
 
                 ' Intentionally empty so that control reaches the warning marking after End
                 ' Select.
-                Case 3      '----- go to next stage.
+                Case Definitions.StatusOfFileOperation.Warning      '----- go to next stage.
                 Case Else
                     Continue Do
             End Select
