@@ -268,7 +268,7 @@ Module ArgumentsAndSettings
         '機能：引数の配列から -input -settings -param1～5を取り出して配列にする
         '---------------------------------------------------------------------------------
         Dim argList As New ArrayList
-        Dim AlA As String = ""
+        Dim currentArgument As String = ""
         Dim ic As Long
 
         If IsNothing(argArray) Then Return Nothing
@@ -277,36 +277,36 @@ Module ArgumentsAndSettings
         '
         ic = 0
         Do While ic < argArray.Count
-            AlA = argArray(ic)
+            currentArgument = argArray(ic)
             ' Options not listed here are skipped one token at a time, so the value of a skipped
             ' option such as -logvolume is looked at as if it were an option.
-            Select Case LCase(AlA)
+            Select Case LCase(currentArgument)
                 Case LCase("-input")
-                    argList.Add(AlA)
+                    argList.Add(currentArgument)
                     ic += 1
                     If ic < argArray.Count Then argList.Add(argArray(ic))
                 Case LCase("-settings")
-                    argList.Add(AlA)
+                    argList.Add(currentArgument)
                     ic += 1
                     If ic < argArray.Count Then argList.Add(argArray(ic))
                 Case LCase("-param1")
-                    argList.Add(AlA)
+                    argList.Add(currentArgument)
                     ic += 1
                     If ic < argArray.Count Then argList.Add(argArray(ic))
                 Case LCase("-param2")
-                    argList.Add(AlA)
+                    argList.Add(currentArgument)
                     ic += 1
                     If ic < argArray.Count Then argList.Add(argArray(ic))
                 Case LCase("-param3")
-                    argList.Add(AlA)
+                    argList.Add(currentArgument)
                     ic += 1
                     If ic < argArray.Count Then argList.Add(argArray(ic))
                 Case LCase("-param4")
-                    argList.Add(AlA)
+                    argList.Add(currentArgument)
                     ic += 1
                     If ic < argArray.Count Then argList.Add(argArray(ic))
                 Case LCase("-param5")
-                    argList.Add(AlA)
+                    argList.Add(currentArgument)
                     ic += 1
                     If ic < argArray.Count Then argList.Add(argArray(ic))
 
