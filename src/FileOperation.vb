@@ -194,7 +194,6 @@ Module FileOperation
     ''' exists in any listed directory. Returns "" if a listing fails.
     ''' </summary>
     Public Function GetRandomizedFileNameWithNoExtention(ByVal checkedDirectories() As String) As String
-        Dim wRandomized As String
         Dim wFilename As String
         Dim wret As Integer
 
@@ -208,8 +207,7 @@ Module FileOperation
             End If
         Loop While 1 = wret
 
-        wRandomized = wFilename
-        Return wRandomized
+        Return wFilename
     End Function
 
     ''' <summary>

@@ -11,7 +11,6 @@ Module Main
         Dim CmdLineArgs As New Definitions.StructureArgumentsFromCommandLine
 
         Dim OperationResult As Boolean = Nothing
-        Dim FilePara As Integer = Nothing
         Dim LogFileNameTemp As String = Nothing
         Dim CommandsForOneFile() As String = Nothing
         Dim RawCommand As Collections.ObjectModel.ReadOnlyCollection(Of String) = Nothing
@@ -163,7 +162,7 @@ WaitForOneFile:
 
             LogFileNameTemp = CommonProcedure.MakeDelimitedText(CommandsForOneFile, ",")
             WriteLog("ファイル処理を開始します。""" & LogFileNameTemp & """", llc.MIDDLE)
-            FilePara = FileEncodingMain.FileOperationMain(CommandsForOneFile)
+            FileEncodingMain.FileOperationMain(CommandsForOneFile)
 
         ElseIf JobEnqueued = ProcessMethod Then      'キューモード
             OperateQueue(QueueFilename, CmdLineArgs.TimeToWait)
