@@ -181,8 +181,7 @@ Module FileEncodingMain
         ''フェーズの処理
         For tempPhaseInt = 0 To 8 Step 1
             ' Phases run in order 1 to 9, and each one can use the %PnOutput% values of earlier
-            ' phases. The first Fault stops the chain. In the shown code OperatePhaseN returns
-            ' only Done or Fault.
+            ' phases. The first Fault stops the chain. OperatePhaseN returns only Done or Fault.
             tempResultInt = OperatePhaseN(tempPhaseInt, CFG, stInternalValues, stImmediateProgress)
             If tempResultInt = Definitions.StatusOfFileOperation.Fault Then
                 LogOperation.WriteLog("Error:フェーズ" & StrConv(CStr(tempPhaseInt + 1), VbStrConv.Wide, 0) & "の処理中に異常がありました。処理を終了します。", LogOperation.llc.SMALL)
